@@ -3,10 +3,10 @@ Imports System.IO.Packaging
 Imports System.Net
 Public Class Form1
     Const cAppname As String = "talveVio"
-    Const cServer As String = "https://www.agriportal.example/assets/downloads/apps/talveVio"
-    Const cURI As String = "https://legacy.agriportal.example/svc/svcUpload.asp"
-    Const cPath As String = "c:\data"
-    Const cBackup As String = cPath & "\backup"
+    ReadOnly cServer As String = If(Environment.GetEnvironmentVariable("TALVEVIO_SERVER"), "https://www.agriportal.example/assets/downloads/apps/talveVio")
+    ReadOnly cURI As String = If(Environment.GetEnvironmentVariable("TALVEVIO_URI"), "https://legacy.agriportal.example/svc/svcUpload.asp")
+    ReadOnly cPath As String = If(Environment.GetEnvironmentVariable("TALVEVIO_PATH"), "c:\data")
+    ReadOnly cBackup As String = cPath & "\backup"
     Const cZipname As String = "yara.zip"
     Const cVer As String = "1.04"
     Dim vIsUpdate As Boolean = False
