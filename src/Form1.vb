@@ -94,7 +94,7 @@ Public Class Form1
         Dim vFiles() As String = Directory.GetFiles(srcPath, "*.log")
         For Each vFile As String In vFiles
             If Not inUse(vFile) Then
-                Dim vStr As String = Replace(LCase(vFile), srcPath & "\", "", 1, 1, CompareMethod.Text)
+                Dim vStr As String = Replace(LCase(vFile), srcPath & IO.Path.DirectorySeparatorChar, "", 1, 1, CompareMethod.Text)
                 list.Items.Add(vStr, vChecks(ix))
                 noItems = False
             End If
