@@ -172,7 +172,7 @@ Public Class Form1
             ProgressBar1.Value = 50
             ProgressBar1.Update()
             Dim vZipOld As String = vZipName
-            vZipName = "en_batch_" & CStr(vFirstFile).Split("_")(0) & "_" + Strings.Right(CStr(Now.Year), 2) & Now.Month.ToString().PadLeft(2) & Now.Day.ToString().PadLeft(2) & ".zip"
+            vZipName = "en_batch_" & CStr(vFirstFile).Split("_")(0) & "_" + Strings.Right(CStr(Now.Year), 2) & Now.Month.ToString().PadLeft(2, "0"c) & Now.Day.ToString().PadLeft(2, "0"c) & ".zip"
             File.Delete(cPath & "\" & vZipName)
             File.Move(cPath & "\" & vZipOld, cPath & "\" & vZipName)
             fileUpload(cURI, cPath & "\" & vZipName)
