@@ -18,11 +18,12 @@ Public Class Form1Tests
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        If form IsNot Nothing Then form.Dispose()
+        form?.Dispose()
     End Sub
 
     ' Shows Form1 as the program does, then puts the logs in the data folder and presses "Obnovit".
     Private Sub Open(ParamArray logs As String())
+        form?.Dispose()
         form = New Form1()
         form.Show()
         For Each name As String In logs
@@ -113,21 +114,17 @@ Public Class Form1Tests
         Assert.Contains("Soubory byly zpracovány.", Log())
     End Sub
 
-    <Fact> Public Sub ProcessingFailsWhenTheServerAnswersOtherwise()
-        ' the stand-in can't store the upload where a folder has its name, and answers so
+    <Fact> Public Sub ProcessingFailsWhenTheServerAnswersOtherwiseOrCannotBeReached()
+        ' the stand-in can't store an upload where a folder has its name, and answers so
         Directory.CreateDirectory(Path.Combine(server.Folder, "uploads", "en_batch_bad_" & Now.ToString("yyMMdd") & ".zip"))
-        Open("bad_1.log")
-        Process()
-        Assert.Equal({"bad_1.log", "batch.txt", "log.txt"}, Files(data))
-        Assert.Contains("Soubory se nepodařilo zpracovat!", Log())
-    End Sub
-
-    <Fact> Public Sub ProcessingFailsWhenTheServerCannotBeReached()
-        Environment.SetEnvironmentVariable("TALVEVIO_URI", "http://127.0.0.1:" & StandIn.FreePort() & "/svcUpload.asp")
-        Open("aaa_1.log")
-        Process()
-        Assert.Equal({"aaa_1.log", "batch.txt", "log.txt"}, Files(data))
-        Assert.Contains("Soubory se nepodařilo zpracovat!", Log())
+        For Each uri As String In {server.Address & "/svcUpload.asp", "http://127.0.0.1:" & StandIn.FreePort() & "/svcUpload.asp"}
+            Environment.SetEnvironmentVariable("TALVEVIO_URI", uri)
+            Open("bad_1.log")
+            File.Delete(Path.Combine(data, "log.txt"))
+            Process()
+            Assert.Equal({"bad_1.log", "batch.txt", "log.txt"}, Files(data))
+            Assert.Contains("Soubory se nepodařilo zpracovat!", Log())
+        Next
     End Sub
 
     <Fact> Public Sub ProcessingNothingCheckedIsLogged()
