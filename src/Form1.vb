@@ -180,12 +180,11 @@ Public Class Form1
     End Sub
 
     Public Sub zipAdd(ByVal zip As Package, ByVal fileToAdd As String)
+        Dim vFile As String = fileToAdd
         If InStr(1, fileToAdd, " ", CompareMethod.Text) > 0 Then
-            Dim vFile As String = fileToAdd
-            fileToAdd = Replace(fileToAdd, " ", "-", 1, -1, CompareMethod.Text)
-            File.Move(vFile, fileToAdd)
+            vFile = Replace(fileToAdd, " ", "-", 1, -1, CompareMethod.Text)
         End If
-        Dim vFilePart As String = "/" & IO.Path.GetFileName(fileToAdd)
+        Dim vFilePart As String = "/" & IO.Path.GetFileName(vFile)
         Dim vUri As Uri = New Uri(vFilePart, UriKind.Relative)
         Dim vPack As PackagePart = zip.CreatePart(vUri, System.Net.Mime.MediaTypeNames.Application.Zip, CompressionOption.Normal)
         Dim vData As Byte() = File.ReadAllBytes(fileToAdd)

@@ -102,14 +102,14 @@ Public Class Form1Tests
     End Sub
 
     <Fact> Public Sub ProcessingUploadsTheCheckedLogsWithBatchAndMovesThem()
-        Open("aaa_1.log", "aaa_2.log", "aaa_3.log")
+        Open("aaa_1.log", "aaa_2.log", "aaa_3.log", "aaa_4 x.log")
         Check("list1", "aaa_3.log", False)
         Process()
         Dim zip As String = Path.Combine(server.Folder, "uploads", "en_batch_aaa_" & Now.ToString("yyMMdd") & ".zip")
         Using archive As ZipArchive = ZipFile.OpenRead(zip)
-            Assert.Equal({"aaa_1.log", "aaa_2.log", "batch.txt"}, archive.Entries.Select(Function(e) e.Name).Where(Function(n) Not n.StartsWith("[")).OrderBy(Function(n) n))
+            Assert.Equal({"aaa_1.log", "aaa_2.log", "aaa_4-x.log", "batch.txt"}, archive.Entries.Select(Function(e) e.Name).Where(Function(n) Not n.StartsWith("[")).OrderBy(Function(n) n))
         End Using
-        Assert.Equal({"aaa_1.log", "aaa_2.log"}, Files(backup))
+        Assert.Equal({"aaa_1.log", "aaa_2.log", "aaa_4 x.log"}, Files(backup))
         Assert.Equal({"aaa_3.log", "batch.txt", "log.txt"}, Files(data))
         Assert.Contains("Soubory byly zpracovány.", Log())
     End Sub
