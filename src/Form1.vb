@@ -138,26 +138,32 @@ Public Class Form1
         Dim vFirstFile As String = ""
         Dim vTotal As Integer = list1.CheckedItems.Count
         Dim vZip As Package = Package.Open((cPath & "\" & vZipName), FileMode.Create, FileAccess.ReadWrite)
-        For Each vFile As String In list1.CheckedItems
-            Application.DoEvents()
-            If vChecks(0) Then
-                ' cancel
-                vZip.Close()
-                uploadFailed("cancel")
-                Exit Sub
-            End If
-            Label3.Text = Int(n / vTotal * 50) & "%"
-            ProgressBar1.Value = CInt(Int(n / vTotal * 50))
-            ProgressBar1.Update()
-            If inUse(cPath & "\" & vFile) Then
-                vTotal -= 1
-            Else
-                zipAdd(vZip, cPath & "\" & vFile)
-                If CStr(vFirstFile) = "" Then vFirstFile = vFile
-                n += 1
-            End If
-        Next
-        zipAdd(vZip, cPath & "\batch.txt") ' last
+        Try
+            For Each vFile As String In list1.CheckedItems
+                Application.DoEvents()
+                If vChecks(0) Then
+                    ' cancel
+                    vZip.Close()
+                    uploadFailed("cancel")
+                    Exit Sub
+                End If
+                Label3.Text = Int(n / vTotal * 50) & "%"
+                ProgressBar1.Value = CInt(Int(n / vTotal * 50))
+                ProgressBar1.Update()
+                If inUse(cPath & "\" & vFile) Then
+                    vTotal -= 1
+                Else
+                    zipAdd(vZip, cPath & "\" & vFile)
+                    If CStr(vFirstFile) = "" Then vFirstFile = vFile
+                    n += 1
+                End If
+            Next
+            zipAdd(vZip, cPath & "\batch.txt") ' last
+        Catch ex As Exception
+            vZip.Close()
+            uploadFailed()
+            Exit Sub
+        End Try
         vZip.Close()
         Application.DoEvents()
         If vChecks(0) Then
