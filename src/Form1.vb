@@ -26,7 +26,9 @@ Public Class Form1
         If Not Directory.Exists(cBackup) Then Directory.CreateDirectory(cBackup)
 
         ' autorun
-        My.Computer.Registry.CurrentUser.OpenSubKey("SOFTWARE\Microsoft\Windows\CurrentVersion\Run", True).SetValue(Application.ProductName, Application.ExecutablePath)
+        Using vKey As Microsoft.Win32.RegistryKey = My.Computer.Registry.CurrentUser.OpenSubKey("SOFTWARE\Microsoft\Windows\CurrentVersion\Run", True)
+            vKey.SetValue(Application.ProductName, Application.ExecutablePath)
+        End Using
 
         ' download a batch file
         If Not File.Exists(cPath & "\batch.txt") Then
