@@ -80,7 +80,7 @@ Public Class Form1
 
     Public Sub autoRun(sender As Object, e As EventArgs) Handles Timer1.Tick
         listsRefresh()
-        checkAll(list1, -1) ' select all
+        checkAll(list1, True) ' select all
         filesProcess(True) ' silent mode
     End Sub
 
@@ -112,7 +112,7 @@ Public Class Form1
         End If
     End Sub
 
-    Public Sub checkAll(ByVal vList As Object, ByVal vStatus As Integer)
+    Public Sub checkAll(ByVal vList As Object, ByVal vStatus As Boolean)
         For index As Integer = 0 To vList.Items.Count - 1
             vList.SetItemChecked(index, vStatus)
         Next
