@@ -107,7 +107,7 @@ Public Class Form1
 
     Public Sub checksSwitch(ByVal vList As Object, ByVal ix As Integer)
         If vChecks(ix) <> vList.GetItemChecked(0) Then
-            vChecks(ix) = Not (vChecks(ix))
+            vChecks(ix) = Not vChecks(ix)
             checkAll(vList, vChecks(ix))
         End If
     End Sub
@@ -139,7 +139,7 @@ Public Class Form1
         Dim n As Integer = 0
         Dim vFirstFile As String = ""
         Dim vTotal As Integer = list1.CheckedItems.Count
-        Dim vZip As Package = Package.Open((cPath & "\" & vZipName), FileMode.Create, FileAccess.ReadWrite)
+        Dim vZip As Package = Package.Open(cPath & "\" & vZipName, FileMode.Create, FileAccess.ReadWrite)
         Try
             For Each vFile As String In list1.CheckedItems
                 Application.DoEvents()
@@ -156,7 +156,7 @@ Public Class Form1
                     vTotal -= 1
                 Else
                     zipAdd(vZip, cPath & "\" & vFile)
-                    If CStr(vFirstFile) = "" Then vFirstFile = vFile
+                    If vFirstFile = "" Then vFirstFile = vFile
                     n += 1
                 End If
             Next
@@ -180,7 +180,7 @@ Public Class Form1
             ProgressBar1.Value = 50
             ProgressBar1.Update()
             Dim vZipOld As String = vZipName
-            vZipName = "en_batch_" & CStr(vFirstFile).Split("_")(0) & "_" + Strings.Right(CStr(Now.Year), 2) & Now.Month.ToString().PadLeft(2, "0"c) & Now.Day.ToString().PadLeft(2, "0"c) & ".zip"
+            vZipName = "en_batch_" & vFirstFile.Split("_")(0) & "_" & Strings.Right(CStr(Now.Year), 2) & Now.Month.ToString().PadLeft(2, "0"c) & Now.Day.ToString().PadLeft(2, "0"c) & ".zip"
             File.Delete(cPath & "\" & vZipName)
             File.Move(cPath & "\" & vZipOld, cPath & "\" & vZipName)
             fileUpload(cURI, cPath & "\" & vZipName)
@@ -213,7 +213,7 @@ Public Class Form1
     End Sub
 
     Public Sub WebClient_UploadProgressChanged(sender As Object, e As UploadProgressChangedEventArgs)
-        uploadProgress((e.ProgressPercentage))
+        uploadProgress(e.ProgressPercentage)
         If vChecks(0) Then
             Dim myWebClient As WebClient = DirectCast(sender, WebClient)
             myWebClient.CancelAsync()
@@ -355,7 +355,7 @@ Public Class Form1
     End Sub
 
     Public Sub eventLog(ByVal vEvent As String, Optional ByVal vStatus As String = "")
-        Using vWriter As System.IO.StreamWriter = New System.IO.StreamWriter((cPath & "\log.txt"), True)
+        Using vWriter As System.IO.StreamWriter = New System.IO.StreamWriter(cPath & "\log.txt", True)
             vWriter.WriteLine(Now.ToShortDateString & vbTab &
                            Now.ToLongTimeString & vbTab &
                            vStatus & vbTab &
