@@ -93,15 +93,13 @@ Public Class Form1
         list.items.clear()
         list.Items.Add("vše", vChecks(ix))
         Dim noItems As Boolean = True
-        Dim vFiles() As String = Directory.GetFiles(srcPath, "*.log")
-        For Each vFile As String In vFiles
+        For Each vFile As String In Directory.GetFiles(srcPath, "*.log")
             If Not inUse(vFile) Then
                 Dim vStr As String = Replace(LCase(vFile), srcPath & IO.Path.DirectorySeparatorChar, "", 1, 1, CompareMethod.Text)
                 list.Items.Add(vStr, vChecks(ix))
                 noItems = False
             End If
         Next
-        vFiles = Nothing
         If noItems Then list.items.clear()
     End Sub
 
@@ -215,8 +213,7 @@ Public Class Form1
     Public Sub WebClient_UploadProgressChanged(sender As Object, e As UploadProgressChangedEventArgs)
         uploadProgress(e.ProgressPercentage)
         If vChecks(0) Then
-            Dim myWebClient As WebClient = DirectCast(sender, WebClient)
-            myWebClient.CancelAsync()
+            DirectCast(sender, WebClient).CancelAsync()
         End If
     End Sub
 
@@ -316,8 +313,7 @@ Public Class Form1
             Using vWeb As New System.Net.WebClient()
                 Dim vText As String = vWeb.DownloadString(cServer & "/ver.txt")
                 If vText = cVer Then Exit Sub
-                Dim vDir As String = Application.ExecutablePath
-                vDir = System.IO.Path.GetDirectoryName(vDir)
+                Dim vDir As String = System.IO.Path.GetDirectoryName(Application.ExecutablePath)
                 vWeb.DownloadFile(cServer & "/" & cAppname & ".exe", vDir & "/" & cAppname & "Update.exe")
                 Process.Start(vDir & "/" & cAppname & "Update.exe", "--update")
                 Environment.Exit(0)
@@ -329,8 +325,7 @@ Public Class Form1
     Public Sub updateSelf()
         Form2.Visible = True
         Application.DoEvents()
-        Dim vDir As String = Application.ExecutablePath
-        vDir = System.IO.Path.GetDirectoryName(vDir)
+        Dim vDir As String = System.IO.Path.GetDirectoryName(Application.ExecutablePath)
         File.Move(vDir & "/" & cAppname & ".exe", vDir & "/" & cAppname & "Old.exe")
         File.Delete(vDir & "/" & cAppname & "Old.exe")
         System.Threading.Thread.Sleep(2000)
