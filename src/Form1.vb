@@ -192,9 +192,9 @@ Public Class Form1
         End If
         Dim vFilePart As String = "/" & IO.Path.GetFileName(vFile)
         Dim vUri As Uri = New Uri(vFilePart, UriKind.Relative)
-        Dim vPack As PackagePart = zip.CreatePart(vUri, System.Net.Mime.MediaTypeNames.Application.Zip, CompressionOption.Normal)
+        Dim vPart As PackagePart = zip.CreatePart(vUri, System.Net.Mime.MediaTypeNames.Application.Zip, CompressionOption.Normal)
         Dim vData As Byte() = File.ReadAllBytes(fileToAdd)
-        vPack.GetStream().Write(vData, 0, vData.Length)
+        vPart.GetStream().Write(vData, 0, vData.Length)
     End Sub
 
     Public Sub fileUpload(ByVal vURI As String, ByVal zipPath As String)
@@ -291,10 +291,10 @@ Public Class Form1
         File.Delete(cPath & "\" & vZipName)
     End Sub
 
-    Public Sub fileMove(ByVal f_path1 As String, ByVal f_path2 As String, ByVal f_file As String)
-        File.Delete(f_path2 & "\" & f_file)
-        If File.Exists(f_path1 & "\" & f_file) Then
-            File.Move(f_path1 & "\" & f_file, f_path2 & "\" & f_file)
+    Public Sub fileMove(ByVal srcPath As String, ByVal destPath As String, ByVal fileName As String)
+        File.Delete(destPath & "\" & fileName)
+        If File.Exists(srcPath & "\" & fileName) Then
+            File.Move(srcPath & "\" & fileName, destPath & "\" & fileName)
         End If
     End Sub
 
